@@ -135,6 +135,9 @@ Partial Public Class Download
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents Label3 As System.Windows.Forms.Label
     Friend WithEvents Label4 As System.Windows.Forms.Label
+    Private _serialPort As IO.Ports.SerialPort
+    Private i10 As Integer
+    Private r_s As String
 
     ''' <summary>
     ''' Runs the whole transfer on the UI thread, so the Sleep calls freeze the window. Each step
@@ -378,6 +381,10 @@ Partial Public Class Download
         End Try
         Button1.Enabled = True
         Threading.Thread.Sleep(500)
+    End Sub
+
+    Private Sub Button1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
+        Me.Close()
     End Sub
 
 End Class
