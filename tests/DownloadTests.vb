@@ -9,8 +9,10 @@ Public Class DownloadTests
     Private Shared Function RunProgram(ByVal withDevice As Boolean, ByVal fw() As String, ByVal outDir As String) As String()
         Dim port As String = ""
         Dim device As Process = Nothing
-        IO.File.WriteAllLines(IO.Path.Combine(outDir, "fw.txt"), fw)
-        IO.File.WriteAllLines(IO.Path.Combine(outDir, "ps.txt"), PsLines)
+        Dim fwFile As String = IO.Path.Combine(outDir, "fw.txt")
+        Dim psFile As String = IO.Path.Combine(outDir, "ps.txt")
+        IO.File.WriteAllLines(fwFile, fw)
+        IO.File.WriteAllLines(psFile, PsLines)
         If withDevice Then
             port = IO.Path.Combine(outDir, "pty")
             Dim standIn As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/bin/Debug/net48/PsdDevice.exe"))
@@ -34,7 +36,7 @@ Public Class DownloadTests
                         End If
                     End Sub
                 timer.Start()
-                GetType(ConsoleApplication1.Download).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {port, IO.Path.Combine(outDir, "fw.txt"), IO.Path.Combine(outDir, "ps.txt")}})
+                GetType(ConsoleApplication1.Download).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {port, fwFile, psFile}})
             End Sub)
         program.IsBackground = True
         program.Start()
