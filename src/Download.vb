@@ -136,7 +136,7 @@ Partial Public Class Download
     Friend WithEvents Label3 As System.Windows.Forms.Label
     Friend WithEvents Label4 As System.Windows.Forms.Label
     Private _serialPort As IO.Ports.SerialPort
-    Private i10 As Integer
+    Private line_index As Integer
     Private r_s As String
 
     ''' <summary>
@@ -196,12 +196,12 @@ Partial Public Class Download
         System.Threading.Thread.Sleep(2000)
 
 
-        i10 = 1
+        line_index = 1
 
         ' The loop sends fw(1) through fw(fw.Length - 1), so fw(0) is never sent.
-        While i10 <> fw.Length
+        While line_index <> fw.Length
             Try
-                _serialPort.WriteLine(fw(i10))
+                _serialPort.WriteLine(fw(line_index))
             Catch ex As Exception
                 IO_Error()
                 Exit Sub
@@ -209,15 +209,15 @@ Partial Public Class Download
 
             System.Threading.Thread.Sleep(5)
 
-            ' Both parts share one scale. With 300 fw and 100 ps entries, i10 = 150 gives Int(150
+            ' Both parts share one scale. With 300 fw and 100 ps entries, line_index = 150 gives Int(150
             ' / 400 * 100) = 37. That value stays below 100, as ProgressBar.Value requires.
-            download_progress.Value = Int((i10 / (fw.Length + ps.Length)) * 100)
+            download_progress.Value = Int((line_index / (fw.Length + ps.Length)) * 100)
             ' Str puts a leading space before a non-negative number, and Mid from position 2
             ' removes it.
-            Prog_Val.Text = Mid(Str(Int((i10 / (fw.Length + ps.Length)) * 100)), 2, Len(Str(Int((i10 / (fw.Length + ps.Length)) * 100)))) & "%"
+            Prog_Val.Text = Mid(Str(Int((line_index / (fw.Length + ps.Length)) * 100)), 2, Len(Str(Int((line_index / (fw.Length + ps.Length)) * 100)))) & "%"
             Prog_Val.Refresh()
 
-            i10 += 1
+            line_index += 1
         End While
         Try
             ' Each ReadChar times out after 1000 ms. A silence longer than that while waiting for
@@ -282,10 +282,10 @@ Partial Public Class Download
             IO_Error()
             Exit Sub
         End Try
-        i10 = 1
-        While i10 <> ps.Length
+        line_index = 1
+        While line_index <> ps.Length
             Try
-                _serialPort.WriteLine(ps(i10))
+                _serialPort.WriteLine(ps(line_index))
             Catch ex As Exception
                 IO_Error()
                 Exit Sub
@@ -295,11 +295,11 @@ Partial Public Class Download
 
             ' The fw length is added as an offset, so the bar continues from where the first part
             ' ended.
-            download_progress.Value = Int(((fw.Length + i10) / (fw.Length + ps.Length)) * 100)
-            Prog_Val.Text = Mid(Str(Int(((fw.Length + i10) / (fw.Length + ps.Length)) * 100)), 2, Len(Str(Int(((fw.Length + i10) / (fw.Length + ps.Length)) * 100)))) & "%"
+            download_progress.Value = Int(((fw.Length + line_index) / (fw.Length + ps.Length)) * 100)
+            Prog_Val.Text = Mid(Str(Int(((fw.Length + line_index) / (fw.Length + ps.Length)) * 100)), 2, Len(Str(Int(((fw.Length + line_index) / (fw.Length + ps.Length)) * 100)))) & "%"
             Prog_Val.Refresh()
 
-            i10 += 1
+            line_index += 1
         End While
 
         Try
