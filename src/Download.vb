@@ -137,7 +137,7 @@ Partial Public Class Download
     Friend WithEvents Label4 As System.Windows.Forms.Label
     Private _serialPort As IO.Ports.SerialPort
     Private line_index As Integer
-    Private r_s As String
+    Private reply As String
 
     ''' <summary>
     ''' Runs the whole transfer on the UI thread, so the Sleep calls freeze the window. Each step
@@ -265,12 +265,12 @@ Partial Public Class Download
             Exit Sub
         End Try
 
-        r_s = ""
-        While r_s <> "/* Bootloader"
+        reply = ""
+        While reply <> "/* Bootloader"
             ' Only the first 13 characters are compared. A line that is exactly "-1" is taken as a
             ' read failure.
-            r_s = Mid(CType(read_string(), String), 1, 13)
-            If r_s = "-1" Then
+            reply = Mid(CType(read_string(), String), 1, 13)
+            If reply = "-1" Then
                 IO_Error()
                 Exit Sub
             End If
