@@ -269,7 +269,7 @@ Partial Public Class Download
         While reply <> "/* Bootloader"
             ' Only the first 13 characters are compared. A line that is exactly "-1" is taken as a
             ' read failure.
-            reply = Mid(CType(read_string(), String), 1, 13)
+            reply = Mid(read_string(), 1, 13)
             If reply = "-1" Then
                 IO_Error()
                 Exit Sub
@@ -343,7 +343,7 @@ Partial Public Class Download
     ''' Returns one line without its CR and LF. A line ends only on a CR followed directly by an LF.
     ''' A lone CR or LF is dropped. Returns "-1" when a read fails.
     ''' </summary>
-    Private Function read_string()
+    Private Function read_string() As String
         Dim strRead As String = ""
         Dim byteChar As Integer
         Dim checknewline As Integer
