@@ -188,7 +188,7 @@ Partial Public Class Download
 
         Try
             ' WriteLine adds its NewLine after the explicit carriage return.
-            _serialPort.WriteLine("w0300 BE" + Chr(13))
+            _serialPort.WriteLine("w0300 BE" & vbCr)
         Catch ex As Exception
             IO_Error()
             Exit Sub
@@ -259,7 +259,7 @@ Partial Public Class Download
         End Try
 
         Try
-            _serialPort.WriteLine("w0300 BE" + Chr(13))
+            _serialPort.WriteLine("w0300 BE" & vbCr)
         Catch ex As Exception
             IO_Error()
             Exit Sub
