@@ -209,8 +209,8 @@ Partial Public Class Download
 
             System.Threading.Thread.Sleep(5)
 
-            ' Both parts share one scale. With 300 fw and 100 ps entries, line_index = 150 gives Int(150
-            ' / 400 * 100) = 37. That value stays below 100, as ProgressBar.Value requires.
+            ' Both parts share one scale. With 300 fw and 100 ps entries, line_index = 150 gives
+            ' Int(150 / 400 * 100) = 37. That value stays below 100, as ProgressBar.Value requires.
             download_progress.Value = Int((line_index / (fw.Length + ps.Length)) * 100)
             ' Str puts a leading space before a non-negative number, and Mid from position 2
             ' removes it.
